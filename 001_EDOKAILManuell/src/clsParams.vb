@@ -13,6 +13,16 @@ Public Class clsParams
     Private mTempDirOffice As String
     Private mAsOffice As String
     Private mdemo As String
+    Private mDebug As String
+    Private mLogFilename As String
+    Private mSendToOnBase As String
+    Private mupdateedoka As String
+    Private mConnectionstring_DokTypMapping As String
+    Private mLoglevel As Integer
+    Private mDeleteTempFiles As Boolean
+    Private mExcelDokTyp As String
+    Private mExcelCSV As String
+    Private mKillCmd As String
 
     Public Property Connectionstring_EDOKA As String
         Get
@@ -100,6 +110,86 @@ Public Class clsParams
             mdemo = value
         End Set
     End Property
+    Public Property Debug As String
+        Get
+            Return mDebug
+        End Get
+        Set(value As String)
+            mDebug = value
+        End Set
+    End Property
+    Public Property LogFilename As String
+        Get
+            Return mLogFilename
+        End Get
+        Set(value As String)
+            mLogFilename = value
+        End Set
+    End Property
+    Public Property SendToOnBase As String
+        Get
+            Return mSendToOnBase
+        End Get
+        Set(value As String)
+            mSendToOnBase = value
+        End Set
+    End Property
+    Public Property updateedoka As String
+        Get
+            Return mupdateedoka
+        End Get
+        Set(value As String)
+            mupdateedoka = value
+        End Set
+    End Property
+    Public Property Connectionstring_DokTypMapping As String
+        Get
+            Return mConnectionstring_DokTypMapping
+        End Get
+        Set(value As String)
+            mConnectionstring_DokTypMapping = value
+        End Set
+    End Property
+    Public Property Loglevel As Integer
+        Get
+            Return mLoglevel
+        End Get
+        Set(value As Integer)
+            mLoglevel = value
+        End Set
+    End Property
+    Public Property DeleteTempFiles As Boolean
+        Get
+            Return mDeleteTempFiles
+        End Get
+        Set(value As Boolean)
+            mDeleteTempFiles = value
+        End Set
+    End Property
+    Public Property ExcelDokTyp As String
+        Get
+            Return mExcelDokTyp
+        End Get
+        Set(value As String)
+            mExcelDokTyp = value
+        End Set
+    End Property
+    Public Property ExcelCSV As String
+        Get
+            Return mExcelCSV
+        End Get
+        Set(value As String)
+            mExcelCSV = value
+        End Set
+    End Property
+    Public Property KillCmd As String
+        Get
+            Return mKillCmd
+        End Get
+        Set(value As String)
+            mKillCmd = value
+        End Set
+    End Property
 
     ''' <summary>
     ''' Copies every setting into this instance. Call it before reading any property, because until
@@ -120,6 +210,16 @@ Public Class clsParams
         AsOffice = My.Settings.OfficeFormat
         ' Demo keeps the raw setting string; nothing here turns it into a Boolean.
         Demo = My.Settings.Demo
+        Debug = My.Settings.Debug
+        LogFilename = My.Settings.LogFilename
+        SendToOnBase = My.Settings.SendToOnBase
+        updateedoka = My.Settings.UpdateEDOKA
+        Connectionstring_DokTypMapping = My.Settings.Connectionstring_DokTypMapping
+        Loglevel = My.Settings.LogLevel
+        DeleteTempFiles = My.Settings.DeleteTempFiles
+        ExcelDokTyp = My.Settings.ExcelDokTyp
+        ExcelCSV = My.Settings.ExcelCSV
+        KillCmd = My.Settings.KillCmd
 
 
     End Sub
