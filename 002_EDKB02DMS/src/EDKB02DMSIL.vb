@@ -105,6 +105,9 @@ Partial Public Class EDKB02DMSIL
 
             SyncfusionLicenseProvider.RegisterLicense("YOUR_SYNCFUSION_LICENSE_KEY")
 
+            Watch_Directory = Parameters.WachDir
+            If (Init_Filewatcher()) Then Start_Watching()
+
         Catch ex As Exception
 
         End Try
@@ -712,13 +715,33 @@ Partial Public Class EDKB02DMSIL
         Next
         WordTimer.Enabled = False
     End Sub
-    Public Sub ExcelTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles WordTimer.Elapsed
+    Public Sub ExcelTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles ExcelTimer.Elapsed
         Dim allExcels() As Process = System.Diagnostics.Process.GetProcessesByName("excel")
         For Each Process As System.Diagnostics.Process In allExcels
             Process.Kill()
         Next
         ExcelTimer.Enabled = False
     End Sub
+    Public Function Convert_Word(filename As String, outputfile As String) As Boolean
+
+        WordTimer.Interval = 40000
+        WordTimer.Enabled = True
+
+        Try
+            Dim d As Microsoft.Office.Interop.Word.Document = w.Documents.Open(filename.ToString)
+            d.ExportAsFixedFormat(outputfile.ToString, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+            d.Close(False)
+
+            WordTimer.Enabled = False
+            Return True
+        Catch ex As Exception
+            PDebug("Fehler::Convert Word: " & ex.Message, 1)
+            ' As in Convert_Excel, the next document gets a new Word instance.
+            w = New Microsoft.Office.Interop.Word.Application
+            Return False
+        End Try
+
+    End Function
     Public Function Convert_Excel(filename As String, outputfile As String) As Boolean
 
         ExcelTimer.Interval = 40000
