@@ -33,7 +33,6 @@ Public Class RunTests
         AddDokument("A4", "scan.pdf", 1, PdfBytes)
         Dim s As New TestService()
         s.DokumentTimer_Elapsed(Nothing, Nothing)
-        Assert.False(s.Member("EventStopped"))
         Assert.Empty(Journal("F1"))
         Assert.Contains("Fehler::Convert Word", File.ReadAllText(Params.LogFilename))
         Assert.Equal({"PDF", "PDF", "DOC", "PDF"}, {Arrived("A1").dateiTyp, Arrived("A2").dateiTyp, Arrived("A3").dateiTyp, Arrived("A4").dateiTyp})
@@ -43,6 +42,9 @@ Public Class RunTests
         Assert.Equal(PdfBytes, Convert.FromBase64String(Arrived("A4").dokumentDatei))
         Dim value = Arrived("A2").attributes.Single()
         Assert.Equal({"Kundennummer", "4711"}, {value.fieldname, value.fieldvalue})
+        CType(s.Member("db"), clsdb).Connectionstring = ""
+        Assert.ThrowsAny(Of Exception)(Sub() s.DokumentTimer_Elapsed(Nothing, Nothing))
+        Assert.False(s.Member("EventStopped"))
     End Sub
 
     <Fact>

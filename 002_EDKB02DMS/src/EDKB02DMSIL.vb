@@ -109,7 +109,7 @@ Partial Public Class EDKB02DMSIL
             If (Init_Filewatcher()) Then Start_Watching()
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub
@@ -121,31 +121,41 @@ Partial Public Class EDKB02DMSIL
     End Sub
     Public Sub BCKTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles BCK_Timer.Elapsed
 
-        If (EventStopped) Then
-            Exit Sub
-        End If
-        ' These values are reapplied on every tick. PDebug still gates all output on the debug
-        ' field set once in OnStart, so only Loglevel changes affect logging here.
-        Parameters.Loglevel = My.Settings.LogLevel
-        Parameters.Debug = My.Settings.Debug
+        SyncLock Me
+            If (EventStopped) Then
+                Exit Sub
+            End If
+            ' These values are reapplied on every tick. PDebug still gates all output on the debug
+            ' field set once in OnStart, so only Loglevel changes affect logging here.
+            Parameters.Loglevel = My.Settings.LogLevel
+            Parameters.Debug = My.Settings.Debug
 
-        ' A run only starts when no other run is active. A tick arriving during a run returns at
-        ' once, so the BCK run and the archive run do not overlap.
-        EventStopped = True
-        BCK_Verarbeitung()
-        EventStopped = False
+            ' A run only starts when no other run is active. A tick arriving during a run returns at
+            ' once, so the BCK run and the archive run do not overlap.
+            EventStopped = True
+        End SyncLock
+        Try
+            BCK_Verarbeitung()
+        Finally
+            EventStopped = False
+        End Try
 
     End Sub
     Public Sub DokumentTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Dokument_Timer.Elapsed
-        If (EventStopped) Then
-            Exit Sub
-        End If
+        SyncLock Me
+            If (EventStopped) Then
+                Exit Sub
+            End If
 
-        Parameters.Loglevel = My.Settings.LogLevel
-        Parameters.Debug = My.Settings.Debug
-        EventStopped = True
-        Archivierung_Verarbeitung()
-        EventStopped = False
+            Parameters.Loglevel = My.Settings.LogLevel
+            Parameters.Debug = My.Settings.Debug
+            EventStopped = True
+        End SyncLock
+        Try
+            Archivierung_Verarbeitung()
+        Finally
+            EventStopped = False
+        End Try
 
     End Sub
 
@@ -524,6 +534,7 @@ Partial Public Class EDKB02DMSIL
                 System.IO.File.WriteAllText(Parameters.TempDir & "\" & dokumentid & ".json", JsonString)
                 ' Without sending, the status records "DEMO:" and the id with error "0".
                 db.Update_EDOKA_IL_Status(dokumentid, "DEMO:" & dokumentid, "0")
+                result = True
             End If
             PDebug("Ende Transfer OnBase", 1)
         Catch
