@@ -7,7 +7,7 @@ Public Class ServiceTests
         Dim database As String = "Data Source=127.0.0.1,14330;Initial Catalog=EDOKA;User ID=edoka;Password=edoka"
         Assert.Equal({database, database, database, "http://127.0.0.1:18080/"}, {p.Connectionstring_EDOKA, p.Connectionstring_Journale, p.Connectionstring_DokTypMapping, p.EntryPoint_IL})
         Assert.Equal({20, 30, 2}, {p.BCK_TimerInterval, p.Document_Timerinterval, p.Loglevel})
-        Assert.Equal({Data & "watch", Data & "temp", Data & "office", ";5;12;", "0"}, {p.WachDir, p.TempDir, p.TempDirOffice, p.AsOffice, p.Demo})
+        Assert.Equal({Data & "watch", Data & "temp", Data & "office", ";5;12;", "0"}, {p.WatchDir, p.TempDir, p.TempDirOffice, p.AsOffice, p.Demo})
         Assert.Equal({"1", Data & "EDKB02DMSIL.log", "1", "1", "7", Data & "ExcelWerte.csv", ""}, {p.Debug, p.LogFilename, p.SendToOnBase, p.updateedoka, p.ExcelDokTyp, p.ExcelCSV, p.KillCmd})
         Assert.True(p.DeleteTempFiles)
     End Sub

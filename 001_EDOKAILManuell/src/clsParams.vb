@@ -5,11 +5,11 @@
 Public Class clsParams
     Private mConnectionstring_EDOKA As String
     Private mconnectionstring_Journale As String
-    Private mEntrypPoint_IL As String
+    Private mEntryPoint_IL As String
     Private mBCK_TimerInterval As Integer
     Private mDocument_TimerInterval As Integer
-    Private mWachDir As String
-    Private mmTempDir As String
+    Private mWatchDir As String
+    Private mTempDir As String
     Private mTempDirOffice As String
     Private mAsOffice As String
     Private mdemo As String
@@ -42,10 +42,10 @@ Public Class clsParams
     End Property
     Public Property EntryPoint_IL As String
         Get
-            Return mEntrypPoint_IL
+            Return mEntryPoint_IL
         End Get
         Set(value As String)
-            mEntrypPoint_IL = value
+            mEntryPoint_IL = value
         End Set
     End Property
 
@@ -65,20 +65,20 @@ Public Class clsParams
             mDocument_TimerInterval = value
         End Set
     End Property
-    Public Property WachDir As String
+    Public Property WatchDir As String
         Get
-            Return mWachDir
+            Return mWatchDir
         End Get
         Set(value As String)
-            mWachDir = value
+            mWatchDir = value
         End Set
     End Property
     Public Property TempDir As String
         Get
-            Return mmTempDir
+            Return mTempDir
         End Get
         Set(ByVal Value As String)
-            mmTempDir = Value
+            mTempDir = Value
         End Set
     End Property
 
@@ -204,7 +204,7 @@ Public Class clsParams
         ' the setting cannot be converted, so a bad interval setting fails here.
         BCK_TimerInterval = CInt(My.Settings.BCK_Intervall)
         Document_Timerinterval = CInt(My.Settings.Dokument_Intervall)
-        WachDir = My.Settings.Watch_Dir
+        WatchDir = My.Settings.Watch_Dir
         TempDir = My.Settings.TempDir
         TempDirOffice = My.Settings.TempDirOffice
         AsOffice = My.Settings.OfficeFormat

@@ -105,7 +105,7 @@ Partial Public Class EDKB02DMSIL
 
             SyncfusionLicenseProvider.RegisterLicense("YOUR_SYNCFUSION_LICENSE_KEY")
 
-            Watch_Directory = Parameters.WachDir
+            Watch_Directory = Parameters.WatchDir
             If (Init_Filewatcher()) Then Start_Watching()
 
         Catch ex As Exception
