@@ -32,7 +32,7 @@ Partial Public Class EDKB02DMSIL
     Private db As clsdb = New clsdb()
     Private Base64_File As String
     Private JsonString As String
-    Private mimetype As String
+    Private fileextension As String
     Private OutputFile As String
     Private SendError As String = ""
     Private debug As Boolean = False
@@ -40,8 +40,8 @@ Partial Public Class EDKB02DMSIL
     Private sendtoonbase As Boolean = False
     Private updateedoka As Boolean = False
     Private OnBaseFiletype As String = ""
-    Private w As Microsoft.Office.Interop.Word.Application
-    Private x As Microsoft.Office.Interop.Excel.Application
+    Private WordApp As Microsoft.Office.Interop.Word.Application
+    Private ExcelApp As Microsoft.Office.Interop.Excel.Application
     Private Parameters As clsParams = New clsParams()
 
 
@@ -195,9 +195,9 @@ Partial Public Class EDKB02DMSIL
         ' Only top-level files are removed. Delete failures, such as a locked file, are ignored so
         ' cleanup goes on with the rest.
         If (Parameters.DeleteTempFiles = True) Then
-            Dim sPath2 As String = Parameters.TempDir
+            Dim sPath As String = Parameters.TempDir
             For Each foundFile As String In _
-                        System.IO.Directory.GetFiles(sPath2, "*.*", _
+                        System.IO.Directory.GetFiles(sPath, "*.*", _
                         System.IO.SearchOption.TopDirectoryOnly)
                 Try
 
@@ -208,9 +208,9 @@ Partial Public Class EDKB02DMSIL
             Next
 
 
-            sPath2 = Parameters.TempDirOffice
+            sPath = Parameters.TempDirOffice
             For Each foundFile As String In _
-                        System.IO.Directory.GetFiles(sPath2, "*.*", _
+                        System.IO.Directory.GetFiles(sPath, "*.*", _
                         System.IO.SearchOption.TopDirectoryOnly)
                 Try
 
@@ -284,8 +284,8 @@ Partial Public Class EDKB02DMSIL
 
         ' One Word and one Excel instance serve all documents of this run and are quit and
         ' released after the loop.
-        w = New Microsoft.Office.Interop.Word.Application
-        x = New Microsoft.Office.Interop.Excel.Application
+        WordApp = New Microsoft.Office.Interop.Word.Application
+        ExcelApp = New Microsoft.Office.Interop.Excel.Application
         PDebug("Standard verarbeiten", 1)
 
         deleteTempFiles()
@@ -307,10 +307,10 @@ Partial Public Class EDKB02DMSIL
                     excelobj.dokumenttypnr = Parameters.ExcelDokTyp
                     excelobj.CSVPath = Parameters.ExcelCSV
 
-                    mimetype = GetDocType(Doktmp.Rows(0).Item("dokumentname"))
-                    PDebug(mimetype, 2)
+                    fileextension = GetDocType(Doktmp.Rows(0).Item("dokumentname"))
+                    PDebug(fileextension, 2)
                     Dim docfile As String
-                    docfile = Parameters.TempDirOffice + "\" + row("dokumentid") + "." + mimetype
+                    docfile = Parameters.TempDirOffice + "\" + row("dokumentid") + "." + fileextension
                     If (System.IO.File.Exists(docfile)) Then
                         System.IO.File.Delete(docfile)
                         ' This gives the deletion time to finish before Get_From_DB writes the
@@ -323,16 +323,15 @@ Partial Public Class EDKB02DMSIL
                     excelobj.Get_Excel_Values(row("dokumentid"))
                 End If
 
-                ' This holds whatever Convert_Doc returns for any type. It is "" on a failed
-                ' conversion and Nothing after an exception, and VB treats Nothing as equal to "",
-                ' so both skip the send.
-                Dim ExcelFile As String = Convert_Doc(row("dokumentid"))
+                ' Convert_Doc returns "" on a failed conversion and Nothing after an exception,
+                ' and VB treats Nothing as equal to "", so both skip the send.
+                Dim SendFile As String = Convert_Doc(row("dokumentid"))
 
-                If (ExcelFile <> "") Then
+                If (SendFile <> "") Then
 
                     ' Base64Datei erzeugen
                     PDebug("Base-64 Convert", 2)
-                    Base64_File = ConvertFileToBase64(ExcelFile)
+                    Base64_File = ConvertFileToBase64(SendFile)
                     ' OnBaseDatensatz erzeugen
                     JsonString = ""
                     PDebug("Create OnBase-Daten", 2)
@@ -364,12 +363,12 @@ Partial Public Class EDKB02DMSIL
         Next
 
         ' Word beenden
-        w.Quit(False)
-        x.Quit()
-        Marshal.ReleaseComObject(w)
-        Marshal.ReleaseComObject(x)
-        x = Nothing
-        w = Nothing
+        WordApp.Quit(False)
+        ExcelApp.Quit()
+        Marshal.ReleaseComObject(WordApp)
+        Marshal.ReleaseComObject(ExcelApp)
+        ExcelApp = Nothing
+        WordApp = Nothing
 
         If (Parameters.KillCmd <> "") Then
             Process.Start(Parameters.KillCmd)
@@ -511,7 +510,7 @@ Partial Public Class EDKB02DMSIL
                 PDebug("OnBase", 3)
                 Dim Entrypoint As New Uri(Parameters.EntryPoint_IL)
                 Dim jsonDataBytes As Object = System.Text.Encoding.UTF8.GetBytes(JsonString)
-                Dim returnString As String = Me.SendRequest_A(Entrypoint, jsonDataBytes, "application/json", "POST")
+                Dim returnString As String = Me.SendRequest(Entrypoint, jsonDataBytes, "application/json", "POST")
                 PDebug("IL-Response", 3)
                 PDebug(returnString, 1)
                 PDebug("JSON-Datei: " & Parameters.TempDir & "\" & dokumentid & ".json", 2)
@@ -546,7 +545,7 @@ Partial Public Class EDKB02DMSIL
     ''' Any exception, including an HTTP error status that WebRequest raises as WebException, sets
     ''' SendError to "1" and returns the message instead of the response body.
     ''' </summary>
-    Private Function SendRequest_A(uri As Uri, jsonDataBytes As Byte(), contentType As String, method As String) As String
+    Private Function SendRequest(uri As Uri, jsonDataBytes As Byte(), contentType As String, method As String) As String
         Dim retval As String
 
         Dim req As WebRequest = WebRequest.Create(uri)
@@ -632,9 +631,9 @@ Partial Public Class EDKB02DMSIL
             Doktmp = db.Get_Dokument(dokumentid)
             PDebug("Dok Read OK", 2)
 
-            mimetype = GetDocType(Doktmp.Rows(0).Item("dokumentname"))
-            PDebug(mimetype, 2)
-            docfile = Parameters.TempDirOffice & "\" & dokumentid + "." + mimetype
+            fileextension = GetDocType(Doktmp.Rows(0).Item("dokumentname"))
+            PDebug(fileextension, 2)
+            docfile = Parameters.TempDirOffice & "\" & dokumentid + "." + fileextension
 
             If (System.IO.File.Exists(docfile)) Then
                 System.IO.File.Delete(docfile)
@@ -647,7 +646,7 @@ Partial Public Class EDKB02DMSIL
 
             ' UCase makes the match case-insensitive, but the copied file keeps the original case
             ' of the extension.
-            Select Case UCase(mimetype)
+            Select Case UCase(fileextension)
                 Case "DOC", "DOCX", "DOCM", "DOT", "DOTX", "DOTM"
 
                     OutputFile = Parameters.TempDir & "\" & dokumentid + ".pdf"
@@ -655,8 +654,8 @@ Partial Public Class EDKB02DMSIL
                     ' ";5;12;", type 12 sends the original Office file instead of a PDF. The first
                     ' and last entries only match if the list starts and ends with ";".
                     If (Parameters.AsOffice.IndexOf(";" & Doktmp.Rows(0).Item("dokumenttypnr").ToString & ";") > -1) Then
-                        OutputFile = Parameters.TempDir & "\" & dokumentid + "." + mimetype
-                        OnBaseFiletype = mimetype
+                        OutputFile = Parameters.TempDir & "\" & dokumentid + "." + fileextension
+                        OnBaseFiletype = fileextension
                         FileCopy(docfile, OutputFile)
                         PDebug("Datei kopieren: " & docfile & " nach " & OutputFile, 2)
                         Return OutputFile
@@ -676,8 +675,8 @@ Partial Public Class EDKB02DMSIL
 
                     OutputFile = Parameters.TempDir & "\" & dokumentid + ".pdf"
                     If (Parameters.AsOffice.IndexOf(";" & Doktmp.Rows(0).Item("dokumenttypnr").ToString & ";") > -1) Then
-                        OutputFile = Parameters.TempDir & "\" & dokumentid + "." + mimetype
-                        OnBaseFiletype = mimetype
+                        OutputFile = Parameters.TempDir & "\" & dokumentid + "." + fileextension
+                        OnBaseFiletype = fileextension
                         FileCopy(docfile, OutputFile)
                         PDebug("Datei kopieren: " & docfile & " nach " & OutputFile, 2)
                         Return OutputFile
@@ -693,15 +692,15 @@ Partial Public Class EDKB02DMSIL
                         Return ""
                     End If
                 Case "PDF", "JPG", "TIF"
-                    OutputFile = Parameters.TempDir & "\" & dokumentid + "." + mimetype
-                    OnBaseFiletype = mimetype
+                    OutputFile = Parameters.TempDir & "\" & dokumentid + "." + fileextension
+                    OnBaseFiletype = fileextension
                     FileCopy(docfile, OutputFile)
                     PDebug("Datei kopieren: " & docfile & " nach " & OutputFile, 2)
                     Return OutputFile
 
                 Case Else
-                    OutputFile = Parameters.TempDir & "\" & dokumentid + "." + mimetype
-                    OnBaseFiletype = mimetype
+                    OutputFile = Parameters.TempDir & "\" & dokumentid + "." + fileextension
+                    OnBaseFiletype = fileextension
                     FileCopy(docfile, OutputFile)
                     PDebug("Datei kopieren: " & docfile & " nach " & OutputFile, 2)
                     Return OutputFile
@@ -739,7 +738,7 @@ Partial Public Class EDKB02DMSIL
         WordTimer.Enabled = True
 
         Try
-            Dim d As Microsoft.Office.Interop.Word.Document = w.Documents.Open(filename.ToString)
+            Dim d As Microsoft.Office.Interop.Word.Document = WordApp.Documents.Open(filename.ToString)
             d.ExportAsFixedFormat(outputfile.ToString, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
             d.Close(False)
 
@@ -748,7 +747,7 @@ Partial Public Class EDKB02DMSIL
         Catch ex As Exception
             PDebug("Fehler::Convert Word: " & ex.Message, 1)
             ' As in Convert_Excel, the next document gets a new Word instance.
-            w = New Microsoft.Office.Interop.Word.Application
+            WordApp = New Microsoft.Office.Interop.Word.Application
             Return False
         End Try
 
@@ -761,15 +760,15 @@ Partial Public Class EDKB02DMSIL
         Try
             ' Workbooks left open are closed unsaved so that ActiveWorkbook after Open is the file
             ' just opened.
-            If x.Workbooks.Count > 0 Then
-                For I = 1 To x.Workbooks.Count
-                    x.Workbooks(I).Close(False)
+            If ExcelApp.Workbooks.Count > 0 Then
+                For I = 1 To ExcelApp.Workbooks.Count
+                    ExcelApp.Workbooks(I).Close(False)
                 Next
             End If
 
-            x.Workbooks.Open(filename.ToString)
-            x.ActiveWorkbook.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, outputfile.ToString, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityStandard)
-            x.ActiveWorkbook.Close(False)
+            ExcelApp.Workbooks.Open(filename.ToString)
+            ExcelApp.ActiveWorkbook.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, outputfile.ToString, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityStandard)
+            ExcelApp.ActiveWorkbook.Close(False)
 
             ExcelTimer.Enabled = False
             Thread.Sleep(1000)
@@ -779,11 +778,11 @@ Partial Public Class EDKB02DMSIL
             ' After a failure the reference is replaced by a new Excel instance for the next
             ' document. The old one is not quit here.
             Try
-                x = Nothing
+                ExcelApp = Nothing
             Catch
             End Try
             Try
-                x = New Microsoft.Office.Interop.Excel.Application
+                ExcelApp = New Microsoft.Office.Interop.Excel.Application
             Catch
             End Try
             Return False
