@@ -1,4 +1,3 @@
-Imports System.Delegate
 Imports System.ServiceProcess
 Imports System.Data
 Imports System.Data.SqlClient
@@ -159,7 +158,7 @@ Partial Public Class EDKB02DMSIL
 
     End Sub
 
-    Public Function send_mail(ErrorText As String)
+    Public Sub send_mail(ErrorText As String)
 
         Dim sendmail_ps As String
         Dim errtxt As String = ErrorText
@@ -188,7 +187,7 @@ Partial Public Class EDKB02DMSIL
         'Text-Datei übergeben, die das Skript enthält.
         Process.Start("powershell.exe", sendmail_ps)
 
-    End Function
+    End Sub
 
     Public Sub deleteTempFiles()
 
@@ -227,9 +226,8 @@ Partial Public Class EDKB02DMSIL
             PDebug("BCK verarbeiten", 1)
             deleteTempFiles()
 
-            Dim DokTable As New DataTable
             OnBaseFiletype = "PDF"
-            DokTable = db.Get_Pendente_BCK
+            Dim DokTable As DataTable = db.Get_Pendente_BCK
 
             For Each row As DataRow In DokTable.Rows
 
@@ -290,9 +288,8 @@ Partial Public Class EDKB02DMSIL
 
         deleteTempFiles()
 
-        Dim DokTable As New DataTable
-        Dim Doktmp As New DataTable
-        DokTable = db.Get_Archivdokumente()
+        Dim Doktmp As DataTable
+        Dim DokTable As DataTable = db.Get_Archivdokumente()
 
 
         For Each row As System.Data.DataRow In DokTable.Rows
@@ -426,10 +423,9 @@ Partial Public Class EDKB02DMSIL
     ''' </summary>
     Public Function update_status(ByVal dokumentid As String) As Integer
 
-        Dim tmpstatustable As DataTable = New DataTable
         Dim statusnr As Integer = 0
 
-        tmpstatustable = db.Get_Status(dokumentid)
+        Dim tmpstatustable As DataTable = db.Get_Status(dokumentid)
 
         For i As Integer = 0 To tmpstatustable.Rows.Count - 1
             If tmpstatustable.Rows(i).Item("status_bezeichnungnr") = 3 Then
@@ -460,8 +456,7 @@ Partial Public Class EDKB02DMSIL
     ''' </summary>
     Private Sub Create_OnBase_Datastream(dokumentid As String)
 
-        Dim OnBaseDS = New DataSet()
-        OnBaseDS = db.Get_OnBase_Datastream(dokumentid)
+        Dim OnBaseDS As DataSet = db.Get_OnBase_Datastream(dokumentid)
         Dim OnBaseDok As New OnBaseDokument
         OnBaseDok.dokumentTyp = OnBaseDS.Tables(0).Rows(0)("Dokumenttyp")
         OnBaseDok.bpNummer = OnBaseDS.Tables(0).Rows(0)("BPNummer")
@@ -474,14 +469,12 @@ Partial Public Class EDKB02DMSIL
 
         Dim AttributeList As New List(Of attribute)
         For Each row As DataRow In OnBaseDS.Tables(1).Rows
-            Dim NewAttribute = New attribute With {
+            AttributeList.Add(New attribute With {
                     .fieldname = row("fieldname"),
                     .fieldvalue = row("fieldvalue")
-                }
-            AttributeList.Add(NewAttribute)
+                })
         Next
         OnBaseDok.attributes = AttributeList
-        JsonString = ""
         JsonString = JsonConvert.SerializeObject(OnBaseDok, Formatting.Indented)
 
     End Sub
@@ -509,7 +502,7 @@ Partial Public Class EDKB02DMSIL
             If (sendtoonbase) Then
                 PDebug("OnBase", 3)
                 Dim Entrypoint As New Uri(Parameters.EntryPoint_IL)
-                Dim jsonDataBytes As Object = System.Text.Encoding.UTF8.GetBytes(JsonString)
+                Dim jsonDataBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonString)
                 Dim returnString As String = Me.SendRequest(Entrypoint, jsonDataBytes, "application/json", "POST")
                 PDebug("IL-Response", 3)
                 PDebug(returnString, 1)
@@ -627,8 +620,7 @@ Partial Public Class EDKB02DMSIL
         Try
 
             PDebug("Start Convert Doc", 2)
-            Dim Doktmp As New DataTable
-            Doktmp = db.Get_Dokument(dokumentid)
+            Dim Doktmp As DataTable = db.Get_Dokument(dokumentid)
             PDebug("Dok Read OK", 2)
 
             fileextension = GetDocType(Doktmp.Rows(0).Item("dokumentname"))
@@ -738,8 +730,8 @@ Partial Public Class EDKB02DMSIL
         WordTimer.Enabled = True
 
         Try
-            Dim d As Microsoft.Office.Interop.Word.Document = WordApp.Documents.Open(filename.ToString)
-            d.ExportAsFixedFormat(outputfile.ToString, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+            Dim d As Microsoft.Office.Interop.Word.Document = WordApp.Documents.Open(filename)
+            d.ExportAsFixedFormat(outputfile, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
             d.Close(False)
 
             WordTimer.Enabled = False
@@ -766,8 +758,8 @@ Partial Public Class EDKB02DMSIL
                 Next
             End If
 
-            ExcelApp.Workbooks.Open(filename.ToString)
-            ExcelApp.ActiveWorkbook.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, outputfile.ToString, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityStandard)
+            ExcelApp.Workbooks.Open(filename)
+            ExcelApp.ActiveWorkbook.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, outputfile, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityStandard)
             ExcelApp.ActiveWorkbook.Close(False)
 
             ExcelTimer.Enabled = False
@@ -777,10 +769,7 @@ Partial Public Class EDKB02DMSIL
             PDebug("Fehler::Convert Excel: " & ex.Message, 1)
             ' After a failure the reference is replaced by a new Excel instance for the next
             ' document. The old one is not quit here.
-            Try
-                ExcelApp = Nothing
-            Catch
-            End Try
+            ExcelApp = Nothing
             Try
                 ExcelApp = New Microsoft.Office.Interop.Excel.Application
             Catch
