@@ -15,9 +15,9 @@ Public Class clsexcel
 
     Public Sub Get_Excel_Values(dokumentid As String)
         Dim db As New clsdb With {.Connectionstring = Connectionstring}
-        Dim x As New Microsoft.Office.Interop.Excel.Application
+        Dim ExcelApp As New Microsoft.Office.Interop.Excel.Application
         Try
-            Dim book As Microsoft.Office.Interop.Excel.Workbook = x.Workbooks.Open(Excelfile)
+            Dim book As Microsoft.Office.Interop.Excel.Workbook = ExcelApp.Workbooks.Open(Excelfile)
             For Each line As String In File.ReadAllLines(CSVPath)
                 Dim field() As String = line.Split(";"c)
                 If (field.Length >= 3 AndAlso field(0).Trim() = dokumenttypnr) Then
@@ -28,8 +28,8 @@ Public Class clsexcel
             Next
             book.Close(False)
         Finally
-            x.Quit()
-            Marshal.ReleaseComObject(x)
+            ExcelApp.Quit()
+            Marshal.ReleaseComObject(ExcelApp)
         End Try
     End Sub
 End Class
